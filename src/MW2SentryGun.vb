@@ -136,6 +136,7 @@ debugOnlyBlock:
         ' The text after "Mode: " is swapped by getAttackModeStr whenever the menu opens or the
         ' mode changes.
         mSentryGunMenu.addItem("mode", "Mode: ", getAttackModeStr(defaultMode), "", "", Nothing)
+        mSentryGunMenu.addItem("control", "Take control", "", "", "", Nothing)
         mSentryGunMenu.addItem("close", "Close menu", "", "", "", Nothing)
         mSentryGunMenu.startUp(myNative.getWidthCoef, myNative.getHeightCoef)
 
@@ -631,7 +632,7 @@ debugOnlyBlock:
                     tempCurrentPlayerSentryGun = Nothing
                     mSentryGunMenu.Hide()
                 ElseIf mSentryGunMenu.actualItem.name = "control" Then
-                    ' Menu item "control" is matched here.
+                    ' Menu item "control", added in loadMod, puts the gun under direct control.
                     currentPlayerSentryGun = tempCurrentPlayerSentryGun
                     currentPlayerSentryGun.directControl()
                     tempCurrentPlayerSentryGun = Nothing
@@ -750,7 +751,7 @@ debugOnlyBlock:
         If e.Command = "?" Then
             Game.Console.Print(scriptCommandLine & " - Show " & scriptDisplayName & " menu")
         ElseIf (scriptCommandLine.Trim() <> "" AndAlso e.Command = scriptCommandLine) Then
-
+            showMenu()
         End If
     End Sub
 
@@ -895,6 +896,39 @@ debugOnlyBlock:
 
         Sub setLaser(ByVal bOn As Boolean)
             bLaserOn = bOn
+        End Sub
+
+        ''' <summary>
+        ''' The MW2 gun is the one that the field defaults describe.
+        ''' </summary>
+        Sub mw2Mode()
+            createObjects()
+        End Sub
+
+        ''' <summary>
+        ''' The Ghosts .50 gun has no laser beam and fires at half the MW2 rate.
+        ''' </summary>
+        Sub dot50GhostsMode()
+            sBaseModel = "mwg_sentrygun_base"
+            sPivotModel = "mwg_sentrygun_block"
+            sTopPartModel = "mwg_sentrygun_head"
+            sBarrelModel = "mwg_sentrygun_barrel"
+            sLaserBeamModel = ""
+            timeBetweenShots = 50
+            createObjects()
+        End Sub
+
+        ''' <summary>
+        ''' The Ghosts GL gun has no laser beam and fires grenades.
+        ''' </summary>
+        Sub glGhostsMode()
+            sBaseModel = "mwg_sg_basegl"
+            sPivotModel = "mwg_sg_blockgl"
+            sTopPartModel = "mwg_sg_headgl"
+            sBarrelModel = "mwg_sg_barrelgl"
+            sLaserBeamModel = ""
+            bGrenadeMode = True
+            createObjects()
         End Sub
 
         ''' <summary>
