@@ -46,6 +46,7 @@ Public Class THost
         Game.keysPressed.Clear()
         Game.gameKeysPressed.Clear()
         World.reset()
+        Native.Function.reset()
         lastTexts.Clear()
         lastFrame = Now
         modMenu = New TModMenu()

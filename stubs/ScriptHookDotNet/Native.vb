@@ -29,6 +29,12 @@ Namespace GTA.Native
         Private Shared nextID As Integer = 0
         Private Shared animSetsLoaded As New List(Of String)
 
+        Friend Shared Sub reset()
+            lastPrinted.Clear()
+            nextID = 0
+            animSetsLoaded.Clear()
+        End Sub
+
         Public Shared Sub [Call](ByVal name As String, ByVal ParamArray args() As Object)
             run(name, args)
         End Sub
@@ -39,7 +45,13 @@ Namespace GTA.Native
             Return CType(result, T)
         End Function
 
+        ''' <summary>
+        ''' A thing that no longer exists can't be handed to a native.
+        ''' </summary>
         Private Shared Function run(ByVal name As String, ByVal args() As Object) As Object
+            For Each a As Object In args
+                If TypeOf a Is TThing Then CType(a, TThing).checkExists()
+            Next
             Dim line As String = name & "(" & String.Join(", ", args.Select(Function(a) formatArg(a))) & ")"
             If Not lastPrinted.ContainsKey(name) OrElse lastPrinted(name) <> line Then
                 lastPrinted(name) = line

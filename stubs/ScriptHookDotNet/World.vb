@@ -319,6 +319,9 @@ Namespace GTA
         ''' Empties the world and puts the player, number 0, at the origin facing north.
         ''' </summary>
         Friend Shared Sub reset()
+            For Each t As TThing In things
+                t.bExists = False
+            Next
             things.Clear()
             counter = 0
             player = New Ped("player", Vector3.Zero)
