@@ -101,7 +101,32 @@ Public Class JobTests
         Dim g As New TGame()
         g.placeGun()
         Assert.Equal(-1, g.lastShotMiss(g.play("ped 0 15 0", "wait 2500"), 0, 15, 0.6))
-        Assert.InRange(g.lastShotMiss(g.play("ped 3 15 0 attacker", "wait 2500"), 3, 15, 0.6), 0, 0.5)
+        Dim shooting As String = g.play("ped 3 15 0 attacker", "wait 2500")
+        Assert.InRange(g.lastShotMiss(shooting, 3, 15, 0.6), 0, 0.5)
+        Assert.Contains("TASK_SMART_FLEE_POINT(ped #8,", shooting)
+    End Sub
+
+    <Fact>
+    Public Sub enemiesOnlyModeShootsCopsOnlyWhileThePlayerIsWantedAndHostilePeds()
+        Dim g As New TGame()
+        g.placeGun()
+        Assert.Equal(-1, g.lastShotMiss(g.play("ped 3 15 0 cop", "wait 2000"), 3, 15, 0.6))
+        Assert.InRange(g.lastShotMiss(g.play("wanted 2", "wait 2500"), 3, 15, 0.6), 0, 0.5)
+        g = New TGame()
+        g.placeGun()
+        Assert.InRange(g.lastShotMiss(g.play("ped -3 15 0 enemy", "wait 2500"), -3, 15, 0.6), 0, 0.5)
+    End Sub
+
+    <Fact>
+    Public Sub copsAndAllModesChooseTheirTargetsButNeverThePlayer()
+        Dim g As New TGame("[general]" & vbLf & "attackMode=1" & vbLf)
+        g.placeGun()
+        Assert.Equal(-1, g.lastShotMiss(g.play("ped 0 15 0", "wait 2000"), 0, 15, 0.6))
+        Assert.InRange(g.lastShotMiss(g.play("ped 3 15 0 cop", "wait 2500"), 3, 15, 0.6), 0, 0.5)
+        g = New TGame("[general]" & vbLf & "attackMode=666" & vbLf)
+        g.placeGun()
+        Assert.Equal(-1, g.lastShotMiss(g.play("player 0 10 0", "wait 2000"), 0, 10, 0.6))
+        Assert.InRange(g.lastShotMiss(g.play("ped -3 15 0", "wait 2500"), -3, 15, 0.6), 0, 0.5)
     End Sub
 
     <Fact>
