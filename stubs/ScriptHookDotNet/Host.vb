@@ -28,7 +28,11 @@ Public Class THost
         Do
             Dim line As String = Nothing
             If lines.TryTake(line, 10) Then
-                If Not runLine(line) Then Exit Do
+                Try
+                    If Not runLine(line) Then Exit Do
+                Catch ex As Exception
+                    System.Console.WriteLine("bad line: " & line & " (" & ex.Message & ")")
+                End Try
             ElseIf lines.IsCompleted Then
                 Exit Do
             Else
