@@ -1757,8 +1757,8 @@ debugOnlyBlock:
         End Function
 
         ''' <summary>
-        ''' Releases the part objects and takes the gun out of sentryGunsList. It is safe to call
-        ''' when some parts were never created.
+        ''' Releases the part objects and the grenade, deletes the helper ped and takes the gun out
+        ''' of sentryGunsList. It is safe to call when some parts were never created.
         ''' </summary>
         Public Sub remove()
             stopSounds()
@@ -1773,6 +1773,11 @@ debugOnlyBlock:
             If Not laser Is Nothing Then
                 myNative.NoLongerNeededSafely(laser, True)
             End If
+            myNative.NoLongerNeededSafely(grenade, True)
+            Try
+                If Not pedAux Is Nothing Then pedAux.Delete()
+            Catch
+            End Try
             If sentryGunsList.Contains(Me) Then
                 sentryGunsList.Remove(Me)
             End If

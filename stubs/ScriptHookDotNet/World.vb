@@ -81,6 +81,10 @@ Namespace GTA
             parent = Nothing
         End Sub
 
+        Public Sub Delete()
+            World.remove(Me)
+        End Sub
+
         Public Overrides Function ToString() As String
             Return Me.GetType().Name.ToLower() & " #" & number
         End Function
@@ -114,10 +118,6 @@ Namespace GTA
 
         Public Sub ApplyForce(ByVal force As Vector3)
             Velocity = Velocity + force
-        End Sub
-
-        Public Sub Delete()
-            World.remove(Me)
         End Sub
 
         ''' <summary>

@@ -136,6 +136,10 @@ Public Class JobTests
         Dim explosion As Match = Regex.Match(g.play("ped 0 15 0 attacker", "wait 2500"), "explosion at \(([-\d.]+), ([-\d.]+),")
         Assert.True(explosion.Success)
         Assert.InRange(Double.Parse(explosion.Groups(2).Value, Globalization.CultureInfo.InvariantCulture), 9, 1000)
+        ' Dismounting releases the grenade too.
+        g.openOptions()
+        g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "release E", "wait 100")
+        Assert.Equal("", g.thing("mwg_sg_grenade"))
     End Sub
 
     <Fact>
@@ -163,6 +167,7 @@ Public Class JobTests
         g.openOptions()
         g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "release E", "wait 100")
         Assert.Equal("", g.thing("mw2_sentrygun_base"))
+        Assert.Equal("", g.thing("ig_luis"))
     End Sub
 
     <Fact>
