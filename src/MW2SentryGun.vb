@@ -723,12 +723,16 @@ debugOnlyBlock:
         End If
 
         If Not playerAlive Then
-            ' Death or arrest resets the scare level. A carried gun is put down and direct control
-            ' is ended.
+            ' Death or arrest resets the scare level. A carried gun is put down, and direct control
+            ' is ended with the camera and the player given back.
             wantedLevel = 2.0
             If Exists(currentPlayerSentryGun) Then
                 If currentPlayerSentryGun.bDirectControl Then
+                    deactivateCam()
                     currentPlayerSentryGun.endDirectControl()
+                    Player.Character.Detach()
+                    myNative.setPedCollision(Player.Character, True)
+                    Player.Character.Visible = True
                 Else
                     currentPlayerSentryGun.setPos()
                 End If

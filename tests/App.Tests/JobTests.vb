@@ -202,6 +202,11 @@ Public Class JobTests
         Assert.DoesNotContain("COD Sentry guns", g.lastFrame(dying))
         g.play("health 0 200", "modmenu menu", "key Down", "key Return", "wait 200", "arrest", "wait 200")
         Assert.Contains("parent none", g.thing("mwg_sentrygun_base"))
+        ' Dying under direct control gives the camera and the player back.
+        g.openOptions()
+        g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "release E", "wait 200")
+        Assert.Contains("the game camera is back", g.play("health 0 -1", "wait 200"))
+        Assert.Contains("parent none visible True", g.thing("player"))
     End Sub
 
 End Class
