@@ -14,11 +14,11 @@ Public Class MW2SentryGun
 
     Private scriptDisplayName As String = "MW2 Sentry Gun"
     Private scriptCommandLine As String = "mw2sg"
-    Private sGUI As String = "a132767f-e2f5-462b-b6e9-d8039937a13b"
+    Private sGUID As String = "a132767f-e2f5-462b-b6e9-d8039937a13b"
 
-    Shared TRandom As Random
+    Shared myRandom As Random
     Shared myNative As SomeNativeCalls
-    Shared OH As ObjectsHandler
+    Shared myObjectsHandler As ObjectsHandler
     Shared myControl As XControls
     Shared DisplayMessage As SomeNativeCalls.TDisplayMsg
 
@@ -55,7 +55,7 @@ Public Class MW2SentryGun
     Private prevSuseDrawVar As Int16 = 0
     Private prevSuseTexVar As Int16 = 0
     Private changeSuse3 As Boolean = False
-    Private camAux As Camera
+    Private controlCam As Camera
     Private camRotation, camRotationShake As Vector3
     Private bResetCamControl As Boolean = False
 
@@ -72,9 +72,9 @@ Public Class MW2SentryGun
 
         Dim myTime As DateTime = Now
         ' Seeded from the current millisecond, so the seed only ranges over 0 to 999.
-        TRandom = New Random(myTime.Millisecond)
+        myRandom = New Random(myTime.Millisecond)
         ' The random extra wait of 10 to 99 ms adds to a fixed 100 ms.
-        Wait(100 + TRandom.Next(10, 100))
+        Wait(100 + myRandom.Next(10, 100))
 
         SomeNativeCalls.getMyHash()
 
@@ -88,14 +88,14 @@ Public Class MW2SentryGun
             ElseIf Native.Function.Call(Of Boolean)("IS_IN_LAN_MODE") Then
             Else
                 bModOK = False
-                GoTo debugOnlyBlock
+                GoTo modeChecked
             End If
         End If
         bModOK = True
-debugOnlyBlock:
+modeChecked:
 
         myTime = Now
-        TRandom = New Random(myTime.Millisecond)
+        myRandom = New Random(myTime.Millisecond)
         myNative = New SomeNativeCalls()
         myControl = New XControls
 
@@ -241,7 +241,7 @@ debugOnlyBlock:
     ''' </summary>
     Private Sub waitForModMenuResponse()
         Try
-            Me.GUID = New Guid(sGUI)
+            Me.GUID = New Guid(sGUID)
             Dim t0 As DateTime = Now
             While (Not bAddedToModsList AndAlso (Now.Subtract(t0).TotalMilliseconds < 1000))
                 SendScriptCommand("54934b85-ffff-ffff-ffff-1051db2f6b29", "add", Me.GUID.ToString(), scriptDisplayName, "")
@@ -261,24 +261,24 @@ debugOnlyBlock:
     Public Shared Sub getPedsAroundList(ByVal pos As Vector3, ByRef pedsList As List(Of Ped))
         pedsList.Clear()
 
-        Dim auxPosA As TPedsAround = Nothing
-        Dim auxDist As Double = 1000000
+        Dim nearestScan As TPedsAround = Nothing
+        Dim nearestDist As Double = 1000000
 
         For Each pa As TPedsAround In tpedsAroundList
-            If (pa.position.DistanceTo(pos) < auxDist) Then
-                auxPosA = pa
-                auxDist = pa.position.DistanceTo(pos)
+            If (pa.position.DistanceTo(pos) < nearestDist) Then
+                nearestScan = pa
+                nearestDist = pa.position.DistanceTo(pos)
             End If
         Next
 
-        ' Also true when the cache is empty, because auxDist starts at 1,000,000. The new entry
+        ' Also true when the cache is empty, because nearestDist starts at 1,000,000. The new entry
         ' adds itself to tpedsAroundList in its constructor, and from then on it is reloaded every
         ' second.
-        If auxDist > 35 Then
-            auxPosA = New TPedsAround(pos)
-            auxPosA.reloadList()
+        If nearestDist > 35 Then
+            nearestScan = New TPedsAround(pos)
+            nearestScan.reloadList()
         End If
-        pedsList.AddRange(auxPosA.pedsAround)
+        pedsList.AddRange(nearestScan.pedsAround)
 
     End Sub
 
@@ -438,14 +438,14 @@ debugOnlyBlock:
     ''' activating happen on the next tick.
     ''' </summary>
     Private Sub camTick()
-        If Not Exists(camAux) Then
-            camAux = New Camera
-            camAux.Position = Game.CurrentCamera.Position
-            camAux.Direction = Game.CurrentCamera.Direction
+        If Not Exists(controlCam) Then
+            controlCam = New Camera
+            controlCam.Position = Game.CurrentCamera.Position
+            controlCam.Direction = Game.CurrentCamera.Direction
             Exit Sub
         End If
-        If Not camAux.isActive Then
-            SomeNativeCalls.unattachCamera(camAux)
+        If Not controlCam.isActive Then
+            SomeNativeCalls.unattachCamera(controlCam)
             ' After X and Y are zeroed and the barrel height is taken off Z, only camOffset
             ' remains. With camOffset 0.5 the camera sits 0.5 units above the base or vehicle
             ' attach point.
@@ -454,21 +454,21 @@ debugOnlyBlock:
             offset.Y = 0
             offset.Z = offset.Z - currentPlayerSentryGun.barrel.GetOffsetPosition(Vector3.Zero).Z
             If Exists(currentPlayerSentryGun.vehToAttach) Then
-                SomeNativeCalls.attachCameraToVehicle(camAux, currentPlayerSentryGun.vehToAttach)
-                SomeNativeCalls.setAttachCamIsRelative(camAux, False)
-                SomeNativeCalls.setCamAttachOffset(camAux, currentPlayerSentryGun.vehAttachOffset + offset)
+                SomeNativeCalls.attachCameraToVehicle(controlCam, currentPlayerSentryGun.vehToAttach)
+                SomeNativeCalls.setAttachCamIsRelative(controlCam, False)
+                SomeNativeCalls.setCamAttachOffset(controlCam, currentPlayerSentryGun.vehAttachOffset + offset)
             Else
-                SomeNativeCalls.attachCameraToObject(camAux, currentPlayerSentryGun.base)
-                SomeNativeCalls.setAttachCamIsRelative(camAux, False)
-                SomeNativeCalls.setCamAttachOffset(camAux, offset)
+                SomeNativeCalls.attachCameraToObject(controlCam, currentPlayerSentryGun.base)
+                SomeNativeCalls.setAttachCamIsRelative(controlCam, False)
+                SomeNativeCalls.setCamAttachOffset(controlCam, offset)
             End If
             Dim rot As Vector3 = currentPlayerSentryGun.getBarrelRotation
             ' Roll is dropped so the camera starts level, facing the barrel's yaw and pitch.
             rot.Y = 0
-            camAux.Direction = GTA.Helper.RotationToDirection(rot)
-            camRotation = camAux.Rotation
+            controlCam.Direction = GTA.Helper.RotationToDirection(rot)
+            camRotation = controlCam.Rotation
 
-            camAux.Activate()
+            controlCam.Activate()
 
             ' The hidden player is attached to the base with collision off, so the player is not
             ' pushed around and does not block the turret while controlling it.
@@ -479,7 +479,7 @@ debugOnlyBlock:
                                  0, 0, False, False)
             myNative.setPedCollision(Player.Character, False)
         Else
-            camAux.Direction = GTA.Helper.RotationToDirection(camRotation + camRotationShake)
+            controlCam.Direction = GTA.Helper.RotationToDirection(camRotation + camRotationShake)
             ' Recoil shake halves every tick, so a kick fades within a few ticks.
             camRotationShake.X = camRotationShake.X * 0.5
             camRotationShake.Z = camRotationShake.Z * 0.5
@@ -496,7 +496,7 @@ debugOnlyBlock:
     End Sub
 
     Private Sub deactivateCam()
-        If Exists(camAux) AndAlso camAux.isActive Then camAux.Deactivate()
+        If Exists(controlCam) AndAlso controlCam.isActive Then controlCam.Deactivate()
     End Sub
 
     Private Sub general_tick(sender As Object, e As EventArgs) Handles Me.Tick
@@ -524,7 +524,7 @@ debugOnlyBlock:
             sentryGunsList.Item(i).tick()
         Next
 
-        Dim pCanAttatchToCar As Boolean = Exists(Player.Character.CurrentVehicle)
+        Dim bPlayerInVehicle As Boolean = Exists(Player.Character.CurrentVehicle)
 
         If (Now.Subtract(timer100ms).TotalMilliseconds > 100) Then
             timer100ms = Now
@@ -542,7 +542,7 @@ debugOnlyBlock:
                     ' Only looks for a nearby gun to open the options menu for when the player is
                     ' not carrying one and is not in a vehicle. The first unbroken gun within 1.5
                     ' units is used.
-                    If (Not Exists(currentPlayerSentryGun) AndAlso Not pCanAttatchToCar) Then
+                    If (Not Exists(currentPlayerSentryGun) AndAlso Not bPlayerInVehicle) Then
                         tempCurrentPlayerSentryGun = Nothing
                         For Each sg As TSentryGun In sentryGunsList
                             ' A gun whose objects no longer exist throws here, and that gun is
@@ -688,8 +688,8 @@ debugOnlyBlock:
                     ' Shake is only added on ticks where shoot() actually fired, since it returns
                     ' False while the fire interval has not elapsed.
                     If currentPlayerSentryGun.shoot AndAlso currentPlayerSentryGun.camShake > 0 Then
-                        camRotationShake.X += -1 + TRandom.NextDouble * 2 * currentPlayerSentryGun.camShake
-                        camRotationShake.Z += -1 + TRandom.NextDouble * 2 * currentPlayerSentryGun.camShake
+                        camRotationShake.X += -1 + myRandom.NextDouble * 2 * currentPlayerSentryGun.camShake
+                        camRotationShake.Z += -1 + myRandom.NextDouble * 2 * currentPlayerSentryGun.camShake
                     End If
                 End If
             End If
@@ -1084,13 +1084,13 @@ debugOnlyBlock:
                     ' Polls every 50 ms for up to one second, and stops early once the base has
                     ' almost stopped (speed under 0.1). A vehicle only counts if it lies below the
                     ' base and is touching it.
-                    Dim vfound() As Vehicle = World.GetVehicles(user.Position, 10)
-                    For i As Integer = 0 To vfound.Length - 1
+                    Dim vehiclesFound() As Vehicle = World.GetVehicles(user.Position, 10)
+                    For i As Integer = 0 To vehiclesFound.Length - 1
                         Try
-                            If Not vfound(i) Is Nothing _
-                                AndAlso base.Position.Z > vfound(i).Position.Z _
-                                AndAlso Native.Function.Call(Of Boolean)("IS_VEHICLE_TOUCHING_OBJECT", vfound(i), base) Then
-                                vehToAttach = vfound(i)
+                            If Not vehiclesFound(i) Is Nothing _
+                                AndAlso base.Position.Z > vehiclesFound(i).Position.Z _
+                                AndAlso Native.Function.Call(Of Boolean)("IS_VEHICLE_TOUCHING_OBJECT", vehiclesFound(i), base) Then
+                                vehToAttach = vehiclesFound(i)
                                 Exit For
                             End If
                         Catch
@@ -1383,8 +1383,8 @@ debugOnlyBlock:
 
                 enemiesList.Clear()
 
-                Dim found As Boolean = False
-                Dim found2 As Boolean
+                Dim bHelperPed As Boolean = False
+                Dim bNotProtected As Boolean
 
                 For Each p As Ped In pedsAroundList
                     Try
@@ -1393,26 +1393,26 @@ debugOnlyBlock:
                         If Not p Is Nothing AndAlso p <> ignorePed _
                           AndAlso (p.Health >= 0 OrElse (p.isInjured AndAlso Not Native.Function.Call(Of Boolean)("IS_CHAR_FATALLY_INJURED", p))) _
                           AndAlso Not protectedPeds.Contains(p) Then
-                            found = False
+                            bHelperPed = False
                             ' Every gun's helper ped is skipped, so guns never target each other's
                             ' hidden peds.
                             For Each theSG As TSentryGun In sentryGunsList
                                 If theSG.pedAux = p Then
-                                    found = True
+                                    bHelperPed = True
                                 End If
                             Next
-                            If found Then
+                            If bHelperPed Then
                                 Continue For
                             End If
                             If attackMode = TAttackMode.attackEverythingThatMoves Then
-                                found2 = True
+                                bNotProtected = True
                                 For Each playerFriend As Ped In protectedPeds
                                     If playerFriend = p Then
-                                        found2 = False
+                                        bNotProtected = False
                                         Exit For
                                     End If
                                 Next
-                                If found2 Then
+                                If bNotProtected Then
                                     enemiesList.Add(p)
                                 End If
                             ElseIf attackMode = TAttackMode.attackCops AndAlso p.PedType = PedType.Cop Then
@@ -1482,7 +1482,7 @@ debugOnlyBlock:
                         targetPos = actualTarget.GetBonePosition(CType(417, Bone))
                         ' Lowers the aim point by 0.01 to 0.15 units at random so that hits spread
                         ' a little.
-                        targetPos += Vector3.WorldDown * Max(0.01, (0.15 * TRandom.NextDouble))
+                        targetPos += Vector3.WorldDown * Max(0.01, (0.15 * myRandom.NextDouble))
                     ElseIf bDirectControl Then
                         ' Under direct control, the aim point is 10 units ahead of the camera and
                         ' one unit up.
@@ -1541,18 +1541,18 @@ debugOnlyBlock:
                             barrel.AttachToVehicle(vehToAttach, vehAttachOffset, attachDir)
                             topPart.AttachToVehicle(vehToAttach, vehAttachOffset, attachDir)
                             If sLaserBeamModel <> "" Then laser.AttachToVehicle(vehToAttach, vehAttachOffset, attachDir)
-                            Dim tc3 As Vector3 = attachDir
+                            Dim pivotDir As Vector3 = attachDir
                             ' The pivot only follows yaw, while barrel, top and laser follow both
                             ' yaw and pitch.
-                            tc3.X = 0
-                            pivot.AttachToVehicle(vehToAttach, vehAttachOffset, tc3)
+                            pivotDir.X = 0
+                            pivot.AttachToVehicle(vehToAttach, vehAttachOffset, pivotDir)
                         Else
                             SomeNativeCalls.attachObjectToObject(barrel, base, Vector3.Zero, attachDir)
                             SomeNativeCalls.attachObjectToObject(topPart, base, Vector3.Zero, attachDir)
                             If sLaserBeamModel <> "" Then SomeNativeCalls.attachObjectToObject(laser, base, Vector3.Zero, attachDir)
-                            Dim tc3 As Vector3 = attachDir
-                            tc3.X = 0
-                            SomeNativeCalls.attachObjectToObject(pivot, base, Vector3.Zero, tc3)
+                            Dim pivotDir As Vector3 = attachDir
+                            pivotDir.X = 0
+                            SomeNativeCalls.attachObjectToObject(pivot, base, Vector3.Zero, pivotDir)
                         End If
 
                         turnOffset = 0
@@ -1634,16 +1634,16 @@ debugOnlyBlock:
                         barrel.AttachToVehicle(vehToAttach, vehAttachOffset, attachDir)
                         topPart.AttachToVehicle(vehToAttach, vehAttachOffset, attachDir)
                         If sLaserBeamModel <> "" Then laser.AttachToVehicle(vehToAttach, vehAttachOffset, attachDir)
-                        Dim tc3 As Vector3 = attachDir
-                        tc3.X = 0
-                        pivot.AttachToVehicle(vehToAttach, vehAttachOffset, tc3)
+                        Dim pivotDir As Vector3 = attachDir
+                        pivotDir.X = 0
+                        pivot.AttachToVehicle(vehToAttach, vehAttachOffset, pivotDir)
                     Else
                         SomeNativeCalls.attachObjectToObject(barrel, base, Vector3.Zero, attachDir)
                         SomeNativeCalls.attachObjectToObject(topPart, base, Vector3.Zero, attachDir)
                         If sLaserBeamModel <> "" Then SomeNativeCalls.attachObjectToObject(laser, base, Vector3.Zero, attachDir)
-                        Dim tc3 As Vector3 = attachDir
-                        tc3.X = 0
-                        SomeNativeCalls.attachObjectToObject(pivot, base, Vector3.Zero, tc3)
+                        Dim pivotDir As Vector3 = attachDir
+                        pivotDir.X = 0
+                        SomeNativeCalls.attachObjectToObject(pivot, base, Vector3.Zero, pivotDir)
                     End If
 
                 End If
@@ -1695,11 +1695,11 @@ debugOnlyBlock:
                 End If
 
                 ' All guns' helper peds are excluded so that scarePeds leaves them alone.
-                Dim pArr As New List(Of Ped)
+                Dim helperPeds As New List(Of Ped)
                 For Each theSG As TSentryGun In sentryGunsList
-                    pArr.Add(theSG.pedAux)
+                    helperPeds.Add(theSG.pedAux)
                 Next
-                myNative.scarePeds(base.Position, 30, CShort(Floor(wantedLevel)), pArr, False)
+                myNative.scarePeds(base.Position, 30, CShort(Floor(wantedLevel)), helperPeds, False)
 
                 Return True
             Else
@@ -1805,11 +1805,11 @@ debugOnlyBlock:
             pedsAround.Clear()
             ' Scans 45 units around the centre and leaves out null peds and dead peds (health
             ' below zero). A ped that throws while being read is skipped.
-            Dim pedsF() As Ped = World.GetPeds(position, 45)
-            For i As Integer = 0 To pedsF.Length - 1
+            Dim pedsFound() As Ped = World.GetPeds(position, 45)
+            For i As Integer = 0 To pedsFound.Length - 1
                 Try
-                    If pedsF(i) Is Nothing OrElse pedsF(i).Health < 0 Then Continue For
-                    pedsAround.Add(pedsF(i))
+                    If pedsFound(i) Is Nothing OrElse pedsFound(i).Health < 0 Then Continue For
+                    pedsAround.Add(pedsFound(i))
                 Catch
                 End Try
             Next
