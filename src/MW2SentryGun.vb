@@ -70,9 +70,8 @@ Public Class MW2SentryGun
         If bModLoaded Then Exit Sub
         If Now.Subtract(timerLoadMod).TotalMilliseconds <= 300 Then Exit Sub
 
-        Dim myTime As DateTime = Now
         ' Seeded from the current millisecond, so the seed only ranges over 0 to 999.
-        myRandom = New Random(myTime.Millisecond)
+        myRandom = New Random(Now.Millisecond)
         ' The random extra wait of 10 to 99 ms adds to a fixed 100 ms.
         Wait(100 + myRandom.Next(10, 100))
 
@@ -94,8 +93,7 @@ Public Class MW2SentryGun
         bModOK = True
 modeChecked:
 
-        myTime = Now
-        myRandom = New Random(myTime.Millisecond)
+        myRandom = New Random(Now.Millisecond)
         myNative = New SomeNativeCalls()
         myControl = New XControls
 
@@ -700,7 +698,7 @@ modeChecked:
             ' Game camera control is turned off while the options menu is open so that mouse
             ' movement scrolls the menu. bResetCamControl makes sure it is turned back on exactly
             ' once afterwards.
-            Native.Function.Call("SET_GAME_CAMERA_CONTROLS_ACTIVE", 0%)
+            Native.Function.Call("SET_GAME_CAMERA_CONTROLS_ACTIVE", 0)
             bResetCamControl = True
 
             Dim moveY As Double = SomeNativeCalls.getMouseMovementPixel(False).Y
@@ -718,7 +716,7 @@ modeChecked:
         Else
             If bResetCamControl Then
                 bResetCamControl = False
-                Native.Function.Call("SET_GAME_CAMERA_CONTROLS_ACTIVE", 1%)
+                Native.Function.Call("SET_GAME_CAMERA_CONTROLS_ACTIVE", 1)
             End If
         End If
 
@@ -805,7 +803,7 @@ modeChecked:
         ''' </summary>
         Private damage As Integer = 25
         Private muzzleFXAux As String = ""
-        Private muzSize = 0.25 'in game scale value
+        Private muzSize As Double = 0.25 'in game scale value
         Private muzAuxSize As Double = 0.5 'in game scale value
         Private muzRot As Vector3
         Private muzAuxRot As Vector3
@@ -1125,22 +1123,21 @@ modeChecked:
                 ' on it as it moves and turns.
                 vehAttachOffset = vehToAttach.GetOffset(base.GetOffsetPosition(Vector3.Zero))
                 base.Detach()
-                Dim zeroRot As Vector3 = Vector3.Zero
-                base.AttachToVehicle(vehToAttach, vehAttachOffset, zeroRot)
-                barrel.AttachToVehicle(vehToAttach, vehAttachOffset, zeroRot)
-                pivot.AttachToVehicle(vehToAttach, vehAttachOffset, zeroRot)
-                topPart.AttachToVehicle(vehToAttach, vehAttachOffset, zeroRot)
+                base.AttachToVehicle(vehToAttach, vehAttachOffset, Vector3.Zero)
+                barrel.AttachToVehicle(vehToAttach, vehAttachOffset, Vector3.Zero)
+                pivot.AttachToVehicle(vehToAttach, vehAttachOffset, Vector3.Zero)
+                topPart.AttachToVehicle(vehToAttach, vehAttachOffset, Vector3.Zero)
                 If sLaserBeamModel <> "" Then
-                    laser.AttachToVehicle(vehToAttach, vehAttachOffset, zeroRot)
+                    laser.AttachToVehicle(vehToAttach, vehAttachOffset, Vector3.Zero)
                 End If
                 If Not grenade Is Nothing Then
                     grenade.Visible = False
-                    grenade.AttachToVehicle(vehToAttach, vehAttachOffset, zeroRot)
+                    grenade.AttachToVehicle(vehToAttach, vehAttachOffset, Vector3.Zero)
                     bGrenadeReady = True
                     SomeNativeCalls.object_setRecordCollisions(grenade, False)
                 End If
                 ' The turret starts facing the vehicle's forward direction.
-                attachDir = zeroRot
+                attachDir = Vector3.Zero
 
                 headingSearch = 360
                 minPitch = -25
@@ -1515,16 +1512,10 @@ modeChecked:
                         If vehToAttach Is Nothing Then targetDir.Y = GTA.Helper.DegreeToRadian(targetDir.Y)
                         targetDir.Z = GTA.Helper.DegreeToRadian(targetDir.Z)
 
-                        Dim myDirNow As Vector3
-
-                        myDirNow = getBaseRotation()
+                        Dim myDirNow As Vector3 = getBaseRotation()
                         myDirNow.X = GTA.Helper.DegreeToRadian(myDirNow.X)
                         myDirNow.Y = GTA.Helper.DegreeToRadian(myDirNow.Y)
-                        If vehToAttach Is Nothing Then
-                            myDirNow.Z = GTA.Helper.DegreeToRadian(myDirNow.Z)
-                        Else
-                            myDirNow.Z = GTA.Helper.DegreeToRadian(myDirNow.Z)
-                        End If
+                        myDirNow.Z = GTA.Helper.DegreeToRadian(myDirNow.Z)
 
                         REM To express direction relative to base direction
                         targetDir -= myDirNow
@@ -1659,8 +1650,6 @@ modeChecked:
                 Return False
             End If
 
-            Dim lastPosition As Vector3
-
             If Now.Subtract(timerWaitShootAgain).TotalMilliseconds > timeBetweenShots Then
                 timerWaitShootAgain = Now
 
@@ -1675,7 +1664,6 @@ modeChecked:
                     ' target, so the barrel must be lined up for hits.
                     Dim targetPos As Vector3 = muzzlePos + GTA.Helper.RotationToDirection(getBarrelRotation) * 100.0
                     Native.Function.Call("FIRE_SINGLE_BULLET", muzzlePos.X, muzzlePos.Y, muzzlePos.Z, targetPos.X, targetPos.Y, targetPos.Z, damage)
-                    lastPosition = getBarrelRotation()
                     SomeNativeCalls.triggerPTFXOnObjectBone("wpn_bullet_trace", barrel, 2, Vector3.Zero, New Vector3(90, 0, 0), 0.5 * 10)
                 End If
                 If bGrenadeMode Then
