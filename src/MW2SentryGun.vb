@@ -1248,7 +1248,7 @@ modeChecked:
                     If Not bDirectControl AndAlso Not broken AndAlso Not bAway AndAlso timeCounter Mod 200 = 0 Then
                         Dim theEnemy As Ped = Nothing
 
-                        Dim auxDist As Double = 1000 'arbitrary high value
+                        Dim closestDist As Double = 1000 'arbitrary high value
 
                         'Here we are searching for the closest
                         'enemy Ped (within cone)
@@ -1262,13 +1262,12 @@ modeChecked:
                                     AndAlso Math.Abs(SomeNativeCalls.headingDiff(GTA.Helper.DirectionToHeading(Vector3.Normalize(p.Position - barrel.GetOffsetPosition(Vector3.Zero))),
                                     GTA.Helper.DirectionToHeading(GTA.Helper.RotationToDirection(getBaseRotation())))) < headingSearch Then
 
-                                    Dim auxVec As Vector3 = Vector3.Normalize(p.Position - barrel.GetOffsetPosition(Vector3.Zero))
-                                    Dim mPos As Vector3
-                                    mPos = barrel.GetOffsetPosition(Vector3.Zero) + auxVec * p.Position.DistanceTo(barrel.GetOffsetPosition(Vector3.Zero))
-                                    Dim auxDist2 As Double = mPos.DistanceTo(p.Position)
-                                    If auxDist2 < auxDist Then
+                                    Dim pedDir As Vector3 = Vector3.Normalize(p.Position - barrel.GetOffsetPosition(Vector3.Zero))
+                                    Dim linePos As Vector3 = barrel.GetOffsetPosition(Vector3.Zero) + pedDir * p.Position.DistanceTo(barrel.GetOffsetPosition(Vector3.Zero))
+                                    Dim lineDist As Double = linePos.DistanceTo(p.Position)
+                                    If lineDist < closestDist Then
                                         theEnemy = p
-                                        auxDist = auxDist2
+                                        closestDist = lineDist
                                         Exit For
                                     End If
                                 End If

@@ -1,5 +1,5 @@
 ' A stand-in of the game and its script hook: the game's natives. Every call is printed with its
-' arguments; the natives that a job's branches read answer from the world, the rest with their
+' arguments; the natives that the script's branches read answer from the world, the rest with their
 ' type's default.
 Imports System.Drawing
 

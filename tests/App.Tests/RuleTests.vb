@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 Imports Xunit
 
 ''' <summary>
-''' The rules of the helper classes that the jobs rest on.
+''' The rules of the helper classes that the script rests on.
 ''' </summary>
 Public Class RuleTests
 

@@ -3,9 +3,9 @@ Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' One test a job of the script, each through the host's typed lines.
+''' What the player can do with the script, each tried through the host's typed lines.
 ''' </summary>
-Public Class JobTests
+Public Class ScriptTests
 
     <Fact>
     Public Sub loadsRegistersAndWritesItsDefaults()
