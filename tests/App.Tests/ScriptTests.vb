@@ -138,7 +138,7 @@ Public Class ScriptTests
         Assert.InRange(Double.Parse(explosion.Groups(2).Value, Globalization.CultureInfo.InvariantCulture), 9, 1000)
         ' Dismounting releases the grenade too.
         g.openOptions()
-        g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "release E", "wait 100")
+        g.chooseOption(2)
         Assert.Equal("", g.thing("mwg_sg_grenade"))
     End Sub
 
@@ -155,17 +155,16 @@ Public Class ScriptTests
         Assert.Matches("\[mw2_sentrygun_base\]\s+laser_on=0", g.settingsFile())
 
         g.openOptions()
-        g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50")
-        Assert.Contains("Attack mode: Attack cops", g.play("release E", "wait 100"))
+        Assert.Contains("Attack mode: Attack cops", g.chooseOption(2))
         Assert.Contains("attackMode=1", g.settingsFile())
 
         g.openOptions()
-        g.play("mouse 0 -40", "wait 50", "mouse 0 -40", "wait 50", "mouse 0 -40", "wait 50", "release E", "wait 100")
+        g.chooseOption(-3)
         Assert.Contains("parent ped #0", g.thing("mw2_sentrygun_base"))
 
         g.play("key E")
         g.openOptions()
-        g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "release E", "wait 100")
+        g.chooseOption(2)
         Assert.Equal("", g.thing("mw2_sentrygun_base"))
         Assert.Equal("", g.thing("ig_luis"))
     End Sub
@@ -175,10 +174,7 @@ Public Class ScriptTests
         Dim g As New TGame()
         g.placeGun()
         g.openOptions()
-        For i As Integer = 1 To 4
-            g.play("mouse 0 40", "wait 50")
-        Next
-        Dim taking As String = g.play("release E", "wait 200")
+        Dim taking As String = g.chooseOption(4)
         Assert.Matches("ATTACH_CAM_TO_OBJECT\(camera #\d+, object #2\)", taking)
         Assert.Contains("activated", taking)
         Assert.Contains("FIRE_SINGLE_BULLET", g.play("gamekey Attack on", "wait 300", "gamekey Attack off"))
@@ -204,7 +200,7 @@ Public Class ScriptTests
         Assert.Contains("parent none", g.thing("mwg_sentrygun_base"))
         ' Dying under direct control gives the camera and the player back.
         g.openOptions()
-        g.play("mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "mouse 0 40", "wait 50", "release E", "wait 200")
+        g.chooseOption(4)
         Assert.Contains("the game camera is back", g.play("health 0 -1", "wait 200"))
         Assert.Contains("parent none visible True", g.thing("player"))
     End Sub

@@ -75,6 +75,17 @@ Public Class TGame
     End Function
 
     ''' <summary>
+    ''' Moves the open options menu's highlight by mouse, an item a move (up where moves is below
+    ''' 0), then releases E so that the highlighted item runs.
+    ''' </summary>
+    Public Function chooseOption(ByVal moves As Integer) As String
+        For i As Integer = 1 To Math.Abs(moves)
+            play("mouse 0 " & 40 * Math.Sign(moves), "wait 50")
+        Next
+        Return play("release E", "wait 200")
+    End Function
+
+    ''' <summary>
     ''' The texts of the last frame that the text shows drawn.
     ''' </summary>
     Public Function lastFrame(ByVal text As String) As String
